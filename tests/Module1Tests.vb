@@ -6,24 +6,25 @@ Imports Xunit
 Public Class Module1Tests
     Implements IDisposable
 
-    Private Const Uninstall As String = "Software\Microsoft\Windows\CurrentVersion\Uninstall\"
+    Private Const Entry As String = "Software\Microsoft\Windows\CurrentVersion\Uninstall\Test_is1"
     Private Const Success As String = "Die Dateiendung .fmpx wurde erfolgreich registriert."
     Private Const Failure As String = "Die Dateiendung .fmpx konnte nicht registriert werden."
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "Register FMPX " & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "FormPrinter.exe"), "")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Registry.LocalMachine.DeleteSubKeyTree(Uninstall & "Test_is1", False)
+        Registry.LocalMachine.DeleteSubKeyTree(Entry, False)
         Registry.ClassesRoot.DeleteSubKeyTree(".fmpx", False)
         Registry.ClassesRoot.DeleteSubKeyTree("FMPX.File", False)
         Directory.Delete(folder, True)
     End Sub
 
     Private Sub AddEntry(displayName As String, appPath As String)
-        Using key = Registry.LocalMachine.CreateSubKey(Uninstall & "Test_is1")
+        Using key = Registry.LocalMachine.CreateSubKey(Entry)
             If displayName IsNot Nothing Then key.SetValue("DisplayName", displayName)
             key.SetValue("Inno Setup: App Path", appPath)
         End Using
@@ -49,7 +50,6 @@ Public Class Module1Tests
 
     <Fact>
     Public Sub MainRegistersFmpxForTheInstalledFolder()
-        File.WriteAllText(Path.Combine(folder, "FormPrinter.exe"), "")
         AddEntry("FORMPRINTER 2.1", folder)
 
         Assert.Contains(Success, RunMain())
@@ -64,11 +64,10 @@ Public Class Module1Tests
 
     <Fact>
     Public Sub MainFailsWithoutAMatchingInstallation()
-        File.WriteAllText(Path.Combine(folder, "FormPrinter.exe"), "")
         Dim staleFolder = Path.Combine(folder, "gone")
         ' No entry; an entry without DisplayName; a stale entry whose folder lacks the exe.
-        For Each entry In New String()() {Nothing, New String() {Nothing, folder}, New String() {"FormPrinter", staleFolder}}
-            If entry IsNot Nothing Then AddEntry(entry(0), entry(1))
+        For Each values In New String()() {Nothing, New String() {Nothing, folder}, New String() {"FormPrinter", staleFolder}}
+            If values IsNot Nothing Then AddEntry(values(0), values(1))
             Assert.Contains(Failure, RunMain())
             Assert.Null(Registry.ClassesRoot.OpenSubKey(".fmpx"))
         Next
