@@ -63,8 +63,8 @@ Module Module1
     ''' </summary>
     Private Function Registerfile(ByVal endung As String, ByVal namedesdateityps As String,
                                   ByVal AnzeigenTyp As String, ByVal pfadzuprogramm As String, ByVal pfadzuicon As String) As Boolean
+        Dim endungregistrierung, registrierungshell As RegistryKey, machine, open, icon As RegistryKey
         Try
-            Dim endungregistrierung, registrierungshell As RegistryKey, machine, open, icon As RegistryKey
             'Endung registrieren
             Dim Endungsschlüssel, subkeycontenttype, standartzeichensatz, shellnewschlüssel As String
 
@@ -100,6 +100,10 @@ Module Module1
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            For Each k As RegistryKey In {endungregistrierung, registrierungshell, machine, open, icon}
+                k?.Close()
+            Next
         End Try
 
     End Function
@@ -108,34 +112,36 @@ Module Module1
     ''' Returns Nothing when no matching installation is found or reading the registry fails.
     ''' </summary>
     Public Function GetFormPrinterPath() As String
+        Dim key As RegistryKey, uninstall As String = "Software\" &
+          "Microsoft\Windows\CurrentVersion\Uninstall"
         Try
-            Dim key As RegistryKey, uninstall As String = "Software\" &
-              "Microsoft\Windows\CurrentVersion\Uninstall"
             Dim wert As String
             key = Registry.LocalMachine.OpenSubKey(uninstall)
             If key IsNot Nothing Then
                 Dim lst() As String = key.GetSubKeyNames()
-                Dim schlüssel As RegistryKey
                 For Each name As String In key.GetSubKeyNames
 
-                    schlüssel = key.OpenSubKey(name)
-                    wert = CStr(schlüssel.GetValue("DisplayName"))
+                    Using schlüssel As RegistryKey = key.OpenSubKey(name)
+                        wert = CStr(schlüssel.GetValue("DisplayName"))
 
-                    ' Uninstall entries without a DisplayName are skipped.
-                    If wert IsNot Nothing Then
-                        ' Case-insensitive substring match on the display name.
-                        If wert.ToLower.Contains("formprinter") Then
-                            Dim innoPath As String = schlüssel.GetValue("Inno Setup: App Path")
-                            ' Only a folder that really contains FormPrinter.exe is returned, so
-                            ' stale uninstall entries are skipped. The first such entry wins.
-                            If File.Exists(innoPath & "\FormPrinter.exe") Then Return innoPath
+                        ' Uninstall entries without a DisplayName are skipped.
+                        If wert IsNot Nothing Then
+                            ' Case-insensitive substring match on the display name.
+                            If wert.ToLower.Contains("formprinter") Then
+                                Dim innoPath As String = schlüssel.GetValue("Inno Setup: App Path")
+                                ' Only a folder that really contains FormPrinter.exe is returned, so
+                                ' stale uninstall entries are skipped. The first such entry wins.
+                                If File.Exists(innoPath & "\FormPrinter.exe") Then Return innoPath
 
+                            End If
                         End If
-                    End If
+                    End Using
 
                 Next
             End If
         Catch ex As System.Exception
+        Finally
+            key?.Close()
         End Try
         Return Nothing
     End Function
