@@ -45,7 +45,6 @@ Module Module1
         batchtext &= "del FormPrinter_Updater.exe" & vbNewLine
         batchtext &= "del UpdaterClear.bat"
 
-        Dim freeNumber As Byte = FreeFile()
         Dim fs As New FileStream(My.Application.Info.DirectoryPath & "\" & "UpdaterClear.bat",
                                                          FileMode.Create)
         cmdfile = New StreamWriter(fs, Text.Encoding.ASCII)
@@ -118,7 +117,6 @@ Module Module1
             Dim wert As String
             key = Registry.LocalMachine.OpenSubKey(uninstall)
             If key IsNot Nothing Then
-                Dim lst() As String = key.GetSubKeyNames()
                 For Each name As String In key.GetSubKeyNames
 
                     Using schlüssel As RegistryKey = key.OpenSubKey(name)
