@@ -62,7 +62,7 @@ Module Module1
     ''' </summary>
     Private Function Registerfile(ByVal endung As String, ByVal namedesdateityps As String,
                                   ByVal AnzeigenTyp As String, ByVal pfadzuprogramm As String, ByVal pfadzuicon As String) As Boolean
-        Dim endungregistrierung, registrierungshell As RegistryKey, machine, open, icon As RegistryKey
+        Dim endungregistrierung, registrierungshell As RegistryKey, dateitypregistrierung, open, icon As RegistryKey
         Try
             'Endung registrieren
             Dim Endungsschlüssel, subkeycontenttype, standartzeichensatz, shellnewschlüssel As String
@@ -79,8 +79,8 @@ Module Module1
             ' An empty NullFile value lets the shell's New menu create an empty .fmpx file.
             registrierungshell.SetValue("Nullfile", "")
             'Definieren welche Programm einen das Programm öffnen soll
-            Dim openschlüssel, namedesdateitypsopen, standartprogrammopen, AnzeigenNamedateiTypOpen, iconkey, pfadzuiconpfad As String
-            openschlüssel = namedesdateityps
+            Dim dateitypschlüssel, namedesdateitypsopen, standartprogrammopen, AnzeigenNamedateiTypOpen, iconkey, pfadzuiconpfad As String
+            dateitypschlüssel = namedesdateityps
             namedesdateitypsopen = namedesdateityps & "\shell\open\command"
             iconkey = namedesdateityps & "\DefaultIcon"
             AnzeigenNamedateiTypOpen = AnzeigenTyp
@@ -89,8 +89,8 @@ Module Module1
             standartprogrammopen = """" & pfadzuprogramm & """" & " " & """" & "%1" & """"
             pfadzuiconpfad = """" & pfadzuicon & """"
 
-            machine = My.Computer.Registry.ClassesRoot.CreateSubKey(openschlüssel)
-            machine.SetValue("", AnzeigenNamedateiTypOpen)
+            dateitypregistrierung = My.Computer.Registry.ClassesRoot.CreateSubKey(dateitypschlüssel)
+            dateitypregistrierung.SetValue("", AnzeigenNamedateiTypOpen)
             open = My.Computer.Registry.ClassesRoot.CreateSubKey(namedesdateitypsopen)
             open.SetValue("", standartprogrammopen)
             icon = My.Computer.Registry.ClassesRoot.CreateSubKey(iconkey)
@@ -100,7 +100,7 @@ Module Module1
         Catch ex As Exception
             Return False
         Finally
-            For Each k As RegistryKey In {endungregistrierung, registrierungshell, machine, open, icon}
+            For Each k As RegistryKey In {endungregistrierung, registrierungshell, dateitypregistrierung, open, icon}
                 k?.Close()
             Next
         End Try
